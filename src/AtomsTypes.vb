@@ -35,6 +35,11 @@ Public Class AtomsTypes
     Public Class mvhd_Atom
         Inherits AtomWriter.Node
 
+        Sub New(ByVal wSampleRate As UInt32, ByVal wDurationInSamples As UInt32, ByVal UTCTime As UInt32)
+            Name = "mvhd"
+            DataStruct = New AtomDataStruct(wSampleRate, wDurationInSamples, UTCTime)
+        End Sub
+
         ''' <summary>
         ''' Sequential with Pack:=1 makes the marshalled bytes follow the declared field order with
         ''' no padding, so field order and types are the on-disk layout; this one is 100 bytes. Byte
@@ -133,6 +138,11 @@ Public Class AtomsTypes
     Public Class tkhd_Atom
         Inherits AtomWriter.Node
 
+        Sub New(ByVal wDurationInSamples As UInt32, ByVal UTCTime As UInt32)
+            Name = "tkhd"
+            DataStruct = New AtomDataStruct(wDurationInSamples, UTCTime)
+        End Sub
+
         ''' <summary>
         ''' Packed the same way as mvhd; 84 bytes.
         ''' </summary>
@@ -201,6 +211,11 @@ Public Class AtomsTypes
     Public Class mdhd_Atom
         Inherits AtomWriter.Node
 
+        Sub New(ByVal wSampleRate As UInt32, ByVal wDurationInSamples As UInt32, ByVal UTCTime As UInt32)
+            Name = "mdhd"
+            DataStruct = New AtomDataStruct(wSampleRate, wDurationInSamples, UTCTime)
+        End Sub
+
 
         <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential, Pack:=1)> _
    Structure AtomDataStruct 'size:4+16+4
@@ -244,6 +259,11 @@ Public Class AtomsTypes
 
     Public Class hdlr_Atom
         Inherits AtomWriter.Node
+
+        Sub New()
+            Name = "hdlr"
+            DataStruct = New AtomDataStruct(0)
+        End Sub
 
 
         ''' <summary>
@@ -311,6 +331,11 @@ Public Class AtomsTypes
     Public Class dref_Atom
         Inherits AtomWriter.Node
 
+        Sub New()
+            Name = "dref"
+            DataStruct = New AtomDataStruct(0)
+        End Sub
+
         <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential, Pack:=1)> _
      Structure AtomDataStruct 'size 20
             Dim VersionPlusFlags As Int32
@@ -346,6 +371,11 @@ Public Class AtomsTypes
 
     Public Class stsd_Atom
         Inherits AtomWriter.Node
+
+        Sub New(ByVal wSampleRate As UInt32, ByVal wTotalChannels As UInt16)
+            Name = "stsd"
+            DataStruct = New AtomDataStruct(wSampleRate, wTotalChannels)
+        End Sub
 
         <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential, Pack:=1)> _
     Structure AtomDataStruct
@@ -399,6 +429,11 @@ Public Class AtomsTypes
 
     Public Class esds_Atom
         Inherits AtomWriter.Node
+
+        Sub New(ByVal wAvgBitRate As UInt32)
+            Name = "esds"
+            DataStruct = New AtomDataStruct(wAvgBitRate)
+        End Sub
 
         <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential, Pack:=1)> _
   Structure AtomDataStruct
@@ -541,6 +576,11 @@ Public Class AtomsTypes
     Public Class stsc_Atom
         Inherits AtomWriter.Node
 
+        Sub New()
+            Name = "stsc"
+            DataStruct = New AtomDataStruct(0)
+        End Sub
+
         <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential, Pack:=1)> _
         Structure AtomDataStruct
             Dim VersionPlusFlags As Int32
@@ -593,6 +633,11 @@ Public Class AtomsTypes
 
     Public Class stsz_Atom
         Inherits AtomWriter.Node
+
+        Sub New(ByVal wTotalBlocks As UInt32)
+            Name = "stsz"
+            DataStruct = New AtomDataStruct(wTotalBlocks)
+        End Sub
 
         <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential, Pack:=1)> _
         Structure AtomDataStruct

@@ -632,6 +632,11 @@ End Class
 #End Region
 
 #Region "Audio Data flow"
+Public Enum AudioDataFlow_ObjEnum
+    StandardAudio
+End Enum
 
-
+Public Enum SampleDataMode_Enum
+    Float
+End Enum
 #End Region

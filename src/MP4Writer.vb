@@ -287,7 +287,7 @@ Public Class MP4Writer
         AtomType_free.WriteToStream(fs)
 
         '32bit 
-        AtomWriter.util.WriteUInt32ToStream(fs, AACDataSizeBytes - 1 + 8)
+        AtomWriter.util.WriteUInt32ToStream(fs, AACDataSizeBytes + 8)
         'chunk name
         AtomWriter.util.WriteANSIStringToStream(fs, "mdat")
 

@@ -138,7 +138,7 @@ Public Class PropertyClass
     ''' <summary>
     ''' Reading a missing name gives "". Setting a missing name changes nothing and does not add it.
     ''' </summary>
-    Public Property [Property](ByVal Name As String) As String
+    Default Public Property [Property](ByVal Name As String) As String
         Get
             For Each CurProperty As PropertyClass In Properties
                 If CurProperty.PropertyName = Name Then

@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 
 Public Class frmMain
 
-    Shared CLSID_AACMFTEncoder As Guid
+    Shared CLSID_AACMFTEncoder As New Guid("93AF0C51-2275-45D2-A35B-F2BA21CAED00")
     ''' <summary>
     ''' Stays Nothing until IsAACEncoderPresent first runs, then holds its answer.
     ''' </summary>
