@@ -461,6 +461,7 @@ Public Class frmMain
         Dim wSelectedNode As TreeNode = Me.TreeView1.SelectedNode
         TreeView1.BeginUpdate()
         Me.TreeView1.Nodes.Clear()
+        Me.TreeView1.SelectedNode = Nothing
         Dim LastDir As String = ""
         Dim ParentNode As TreeNode
         For Each fp As AudioFileProperties In FileList

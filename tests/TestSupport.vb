@@ -72,7 +72,7 @@ Module TestSupport
         For Each Tag As String In If(Tags, {})
             Args &= " -metadata """ & Tag & """"
         Next
-        If FilePath.EndsWith(".wav") OrElse FilePath.EndsWith(".aiff") Then Args &= " -c:a pcm_s16le".Replace("s16le", If(FilePath.EndsWith(".aiff"), "s16be", "s16le"))
+        If FilePath.EndsWith(".aiff") Then Args &= " -write_id3v2 1"
         Run("ffmpeg", Args & " """ & FilePath & """")
         Return FilePath
     End Function
