@@ -67,3 +67,146 @@ Public Class ReadingTests
         End Try
     End Sub
 End Class
+
+Public Class ListTests
+    Private Shared Function FolderNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
+        Return Main.TreeView1.Nodes.Cast(Of TreeNode).First(Function(n) n.Text = Name)
+    End Function
+
+    Private Shared Function FileNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
+        Return Main.TreeView1.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = Name)
+    End Function
+
+    ''' <summary>
+    ''' A right-click on a node, which picks it for the context menus.
+    ''' </summary>
+    Private Shared Sub RightClick(ByVal Main As frmMain, ByVal Node As TreeNode)
+        Node.EnsureVisible()
+        Pump(20)
+        Raise(Main.TreeView1, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, Node.Bounds.X + 2, Node.Bounds.Y + 2, 0))
+    End Sub
+
+    ''' <summary>
+    ''' Two folders: A (a1, a2, a3 with artists Band, Band, Other) and B (b1, b2).
+    ''' </summary>
+    Private Shared Function OpenWithTwoFolders(ByRef Root As String) As frmMain
+        Root = NewFolder()
+        Dim A As String = Directory.CreateDirectory(Path.Combine(Root, "A")).FullName
+        Dim B As String = Directory.CreateDirectory(Path.Combine(Root, "B")).FullName
+        MakeAudio(Path.Combine(A, "a1.mp3"), 1, Tags:={"title=A1", "artist=Band", "genre=Rock"})
+        MakeAudio(Path.Combine(A, "a2.mp3"), 1, Tags:={"title=A2", "artist=band", "genre=Pop"})
+        MakeAudio(Path.Combine(A, "a3.mp3"), 1, Tags:={"title=A3", "artist=Other"})
+        MakeAudio(Path.Combine(B, "b1.flac"), 1)
+        MakeAudio(Path.Combine(B, "b2.flac"), 1)
+        Dim Main As frmMain = OpenMain()
+        DropOn(Main, A, B)
+        Return Main
+    End Function
+
+    Public Shared Sub AFolderShowsCommonTagsAndSetGivesTickedFieldsToItsFiles()
+        Dim Root As String = Nothing
+        Dim Main As frmMain = OpenWithTwoFolders(Root)
+        Try
+            Main.TreeView1.SelectedNode = FolderNode(Main, "A")
+            Pump(20)
+            Assert.AreEqual("Common Tags for: A", Main.TabPage1.Text, "tab")
+            Assert.AreEqual("Band", Main.txtArtist.Text, "most common artist")
+            Assert.IsTrue(Not Main.txtTitle.Enabled AndAlso Main.btnMultiSet.Visible AndAlso Main.chkTagGenre.Visible, "folder mode")
+
+            Main.btnMultiSet.PerformClick()
+            Pump(100)
+            Assert.AreEqual("You need to check the fields you want to change [Information]", Messages.LastOrDefault(), "nothing ticked")
+
+            Main.chkTagGenre.Checked = True
+            Main.txtGenre.Text = "Jazz"
+            Main.txtAlbum.Text = "Not ticked"
+            Main.btnMultiSet.PerformClick()
+            For Each Name As String In {"a1.mp3", "a2.mp3", "a3.mp3"}
+                Main.TreeView1.SelectedNode = FileNode(Main, Name)
+                Pump(20)
+                Assert.AreEqual("Jazz|", Main.txtGenre.Text & "|" & Main.txtAlbum.Text, Name)
+            Next
+            Assert.IsTrue(Main.txtTitle.Enabled AndAlso Not Main.btnMultiSet.Visible, "file mode again")
+        Finally
+            CloseMain(Main)
+        End Try
+    End Sub
+
+    Public Shared Sub DeleteKeyAndContextMenusRemoveFilesAndFolders()
+        Dim Root As String = Nothing
+        Dim Main As frmMain = OpenWithTwoFolders(Root)
+        Try
+            Main.TreeView1.SelectedNode = FileNode(Main, "a1.mp3")
+            Raise(Main.TreeView1, "OnKeyDown", New KeyEventArgs(Keys.Delete))
+            Main.TreeView1.SelectedNode = FolderNode(Main, "B")
+            Raise(Main.TreeView1, "OnKeyDown", New KeyEventArgs(Keys.Delete))
+            Assert.AreEqual("a2.mp3,a3.mp3", String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile))), "after Delete")
+
+            Dim Node As TreeNode = FileNode(Main, "a2.mp3")
+            RightClick(Main, Node)
+            Main.mnuItemRemoveFromList.PerformClick()
+            Assert.AreEqual("a3.mp3", String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile))), "after Remove from list")
+            Node = FolderNode(Main, "A")
+            RightClick(Main, Node)
+            Main.mnuRemovefromList.PerformClick()
+            Assert.AreEqual(0, Main.FileList.Count, "after removing the folder")
+            Assert.AreEqual(0, Main.TreeView1.Nodes.Count, "empty tree")
+        Finally
+            CloseMain(Main)
+        End Try
+    End Sub
+
+    Public Shared Sub ListOptionsClearAndResetByConvertedStatus()
+        Dim Root As String = Nothing
+        Dim Main As frmMain = OpenWithTwoFolders(Root)
+        Try
+            Dim Converted As String = MakeAudio(Path.Combine(Root, "a1.m4a"), 1)
+            Main.FileList(0).Add("Encoded", Converted)
+            Main.FileList(1).Add("Encoded", "{error}")
+            Main.UpdateTreeView()
+            Pump()
+            Assert.AreEqual("4,5,2", String.Join(",", FolderNode(Main, "A").Nodes.Cast(Of TreeNode).Select(Function(n) n.ImageIndex)), "status icons")
+
+            Dim Node As TreeNode = FileNode(Main, "a2.mp3")
+            RightClick(Main, Node)
+            Main.mnuItemReset.PerformClick()
+            Assert.AreEqual("2", CStr(FileNode(Main, "a2.mp3").ImageIndex), "reset status")
+
+            Main.mnuClearEncodedFiles.PerformClick()
+            Assert.AreEqual("a2.mp3,a3.mp3,b1.flac,b2.flac", String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile))), "converted file cleared")
+
+            Main.FileList(0).Add("Encoded", Converted)
+            Main.mnuResetEncodedStatus.PerformClick()
+            Assert.AreEqual("", Main.FileList(0)("Encoded"), "all status reset")
+
+            Main.btnTree_Collapse.PerformClick()
+            Assert.IsTrue(Not FolderNode(Main, "A").IsExpanded, "collapsed")
+            Main.btnTree_Expand.PerformClick()
+            Assert.IsTrue(FolderNode(Main, "A").IsExpanded AndAlso FolderNode(Main, "B").IsExpanded, "expanded")
+
+            Main.mnuClearList.PerformClick()
+            Assert.AreEqual(0, Main.FileList.Count + Main.TreeView1.Nodes.Count, "list cleared")
+        Finally
+            CloseMain(Main)
+        End Try
+    End Sub
+
+    Public Shared Sub BrowseAddsTheChosenFiles()
+        Dim Folder As String = NewFolder()
+        Dim One As String = MakeAudio(Path.Combine(Folder, "one.wav"), 1)
+        Dim Two As String = MakeAudio(Path.Combine(Folder, "two.ogg"), 1)
+        Dim Main As frmMain = OpenMain()
+        Try
+            OnDialog = Sub(Dialog As Form)
+                           CType(PrivateField(Main.dlgBrowseInput, "fileNameComboBox", GetType(FileDialog)), ComboBox).Text = """" & One & """ """ & Two & """"
+                           CType(PrivateField(Main.dlgBrowseInput, "openSaveButton", GetType(FileDialog)), Button).PerformClick()
+                       End Sub
+            Main.btnInputFile.PerformClick()
+            Pump()
+            Assert.AreEqual("one.wav,two.ogg", String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile))), "added")
+        Finally
+            OnDialog = Nothing
+            CloseMain(Main)
+        End Try
+    End Sub
+End Class

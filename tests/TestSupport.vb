@@ -38,9 +38,21 @@ Module TestSupport
         Loop While Now < Until
     End Sub
 
+    ''' <summary>
+    ''' Called once with the next modal dialog other than a message box, to answer it.
+    ''' </summary>
+    Public OnDialog As Action(Of Form)
+
     Private Sub Answerer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Answerer.Tick
         For Each Box As Form In Application.OpenForms.Cast(Of Form).ToList()
-            If Box.GetType().Name <> "MessageBoxForm" Then Continue For
+            If Box.GetType().Name <> "MessageBoxForm" Then
+                If Box.Modal AndAlso Box.Visible AndAlso OnDialog IsNot Nothing Then
+                    Dim Answer As Action(Of Form) = OnDialog
+                    OnDialog = Nothing
+                    Answer(Box)
+                End If
+                Continue For
+            End If
             Dim Field = Function(n As String) Box.GetType().GetField(n, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Box)
             Messages.Add(CStr(Field("msgbox_text")) & " [" & Field("alert_type").ToString() & "]")
             Box.Close()
@@ -55,6 +67,18 @@ Module TestSupport
         Dim Args As New DragEventArgs(Data, 0, 0, 0, DragDropEffects.All, DragDropEffects.Move)
         GetType(Control).GetMethod("OnDragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Main, {Args})
         Pump()
+    End Sub
+
+    Function PrivateField(ByVal Obj As Object, ByVal Name As String, Optional ByVal OwnerType As Type = Nothing) As Object
+        Return If(OwnerType, Obj.GetType()).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Obj)
+    End Function
+
+    ''' <summary>
+    ''' Raises a control's own event handler as Windows Forms would, e.g. "OnKeyDown".
+    ''' </summary>
+    Sub Raise(ByVal Target As Control, ByVal Method As String, ByVal Args As EventArgs)
+        GetType(Control).GetMethod(Method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Target, {Args})
+        Pump(20)
     End Sub
 
     Function NewFolder() As String
