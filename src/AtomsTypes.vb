@@ -861,7 +861,7 @@ Public Class AtomsTypes
             ' tagTotalTracks is written only together with a nonzero track number.
             If Me.tagTrackN <> 0 Then Tag_WriteTrackNumber(Me.tagTrackN, Me.tagTotalTracks)
 
-            Tag_WriteString(Me.tagGenre, "gnre")
+            Tag_WriteString(Me.tagGenre, Chr(&HA9) & "gen")
             Tag_WriteString(Me.tagYear, Chr(&HA9) & "day")
             Tag_WriteString(Me.tagComment, Chr(&HA9) & "cmt")
             Tag_WriteString(Me.tagEncodedBy, Chr(&HA9) & "too")
@@ -901,7 +901,7 @@ Public Class AtomsTypes
             WriteInt32ToByteArray(0)
             WriteInt32ToByteArray(0)
             WriteInt32ToByteArray(TrackN)
-            WriteInt32ToByteArray(TotalTracks)
+            WriteInt32ToByteArray(TotalTracks << 16)
         End Sub
 
     End Class

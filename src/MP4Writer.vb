@@ -75,9 +75,9 @@ Public Class MP4Writer
     Private ChunksOffset() As UInt32
     ''' <summary>
     ''' Fills ChunksOffset with chunk start offsets relative to the first AAC byte and returns the
-    ''' entry count. A new entry begins every 21 blocks, and one last entry holds the total byte
-    ''' count. Example: 50 blocks give entries at 0, the summed size of blocks 0-20, the summed size
-    ''' of blocks 0-41, and the size of all 50; the result is 4 with LastChunkSize 8.
+    ''' entry count. A new entry begins every 21 blocks. Example: 50 blocks give entries at 0, the
+    ''' summed size of blocks 0-20 and the summed size of blocks 0-41; the result is 3 with
+    ''' LastChunkSize 8.
     ''' </summary>
     Private Function FillChunksOffsetArray(ByRef LastChunkSize As Int32) As Int32
         ' Sized from DurationInSamples rather than from the block count, then trimmed to the used
@@ -112,7 +112,7 @@ Public Class MP4Writer
         ' CurBlockUsedForChunk is zero here only when the block list is empty. In that case a
         ' single entry at 0 is kept and LastChunkSize is 21.
         If CurBlockUsedForChunk <> 0 Then
-            ChunksOffset(CurChunkID) = BlocksSize
+            CurChunkID -= 1
             LastChunkSize = CurBlockUsedForChunk
         Else
             CurChunkID -= 1
@@ -173,6 +173,7 @@ Public Class MP4Writer
 
         Dim AtomType_moov_trak_mdia_minf_stbl_stsd_mp4a_esds As AtomsTypes.esds_Atom = New AtomsTypes.esds_Atom(AverageBitrate)
         AtomType_moov_trak_mdia_minf_stbl_stsd_mp4a_esds.DataStruct.MaximumBitrate = AtomWriter.util.toUInt32(MaximumBitRate)
+        AtomType_moov_trak_mdia_minf_stbl_stsd_mp4a_esds.DataStruct.ESHeaderStartBytes = AtomWriter.util.toUInt16(&H1200 Or (Channels << 3))
 
 
         AtomType_moov_trak_mdia_minf_stbl_stsd.ChildNodes.Add(AtomType_moov_trak_mdia_minf_stbl_stsd_mp4a_esds)

@@ -53,7 +53,7 @@ Public Class MP4WriterTests
         Assert.AreEqual(Data(mdat + 8 + Sizes.Take(21).Sum()), CByte(Sizes.Take(21).Sum() And &HFF), "second chunk's first byte")
 
         Dim stsc As Integer = Find(Tree, "moov/trak/mdia/minf/stbl/stsc")(1)
-        Assert.AreEqual("2:1,21:4,8", BigEndian(Data, stsc + 12) & ":" & BigEndian(Data, stsc + 16) & "," & BigEndian(Data, stsc + 20) & ":" &
+        Assert.AreEqual("2:1,21:3,8", BigEndian(Data, stsc + 12) & ":" & BigEndian(Data, stsc + 16) & "," & BigEndian(Data, stsc + 20) & ":" &
                         BigEndian(Data, stsc + 28) & "," & BigEndian(Data, stsc + 32), "stsc runs")
     End Sub
 

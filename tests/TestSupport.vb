@@ -43,7 +43,13 @@ Module TestSupport
     ''' </summary>
     Public OnDialog As Action(Of Form)
 
+    ''' <summary>
+    ''' Called on every tick while set, e.g. to press a button during a conversion.
+    ''' </summary>
+    Public OnTick As Action
+
     Private Sub Answerer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Answerer.Tick
+        If OnTick IsNot Nothing Then OnTick()
         For Each Box As Form In Application.OpenForms.Cast(Of Form).ToList()
             If Box.GetType().Name <> "MessageBoxForm" Then
                 If Box.Modal AndAlso Box.Visible AndAlso OnDialog IsNot Nothing Then
@@ -88,11 +94,14 @@ Module TestSupport
     End Function
 
     ''' <summary>
-    ''' Makes a tone of Frequency Hz with ffmpeg; Tags are "key=value" pairs.
+    ''' Makes a 1 kHz tone with ffmpeg, with hiss above 6 kHz when Hiss is set (a plain tone needs
+    ''' fewer bits than an encoder is given); Tags are "key=value" pairs.
     ''' </summary>
     Function MakeAudio(ByVal FilePath As String, ByVal Seconds As Double, Optional ByVal Rate As Integer = 44100, Optional ByVal Channels As Integer = 2,
-                       Optional ByVal Frequency As Integer = 1000, Optional ByVal Tags() As String = Nothing) As String
-        Dim Args As String = String.Format(Globalization.CultureInfo.InvariantCulture, "-v error -y -f lavfi -i sine=frequency={0}:sample_rate={1}:duration={2} -ac {3}", Frequency, Rate, Seconds, Channels)
+                       Optional ByVal Tags() As String = Nothing, Optional ByVal Hiss As Boolean = False) As String
+        Dim Args As String = String.Format(Globalization.CultureInfo.InvariantCulture, "-v error -y -f lavfi -i sine=frequency=1000:sample_rate={0}:duration={1}", Rate, Seconds)
+        If Hiss Then Args &= String.Format(Globalization.CultureInfo.InvariantCulture, " -f lavfi -i anoisesrc=r={0}:d={1}:a=0.1 -filter_complex ""[1:a]highpass=f=6000[n];[0:a][n]amix=inputs=2""", Rate, Seconds)
+        Args &= " -ac " & Channels
         For Each Tag As String In If(Tags, {})
             Args &= " -metadata """ & Tag & """"
         Next
