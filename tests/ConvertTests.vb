@@ -66,11 +66,16 @@ Public Class ConvertTests
             Main.chkDestFolder.Checked = False
             Main.txtDestFolder.Text = Output
             Dim Counter As New List(Of String)
-            OnTick = Sub() If Main.lblFileN.Text <> "" AndAlso Not Counter.Contains(Main.lblFileN.Text) Then Counter.Add(Main.lblFileN.Text)
+            Dim BarMaximum As Integer
+            OnTick = Sub()
+                         If Main.lblFileN.Text <> "" AndAlso Not Counter.Contains(Main.lblFileN.Text) Then Counter.Add(Main.lblFileN.Text)
+                         If Main.ProgressBar1.Value > 0 Then BarMaximum = Main.ProgressBar1.Maximum
+                     End Sub
             Main.btnEncodeAll.PerformClick()
             Pump()
             Assert.AreEqual("Done ! [Information]", String.Join(";", Messages), "messages")
             Assert.AreEqual("File: 1/3,File: 2/3,File: 3/3", String.Join(",", Counter), "counter")
+            Assert.AreEqual(88200, BarMaximum, "progress bar range: the samples of a 2 s file")
             CheckM4A(Path.Combine(Output, "a.m4a"), 2, 2, 192)
             CheckM4A(Path.Combine(Output, "b.m4a"), 1, 2, 192)
             CheckM4A(Path.Combine(Output, "c.m4a"), 2, 2, 192)
