@@ -25,6 +25,9 @@ Module TestSupport
     End Function
 
     Sub CloseMain(ByVal Main As frmMain)
+        For Each Other As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f IsNot Main).ToList()
+            Other.Close()
+        Next
         Main.Close()
         Main.Dispose()
         Pump()

@@ -170,15 +170,19 @@ uint32_t BASS_GetConfig(uint32_t option) {
     return option == BASS_CONFIG_GVOL_STREAM ? (uint32_t)gvol_stream : (uint32_t)-1;
 }
 
-uint32_t BASS_StreamCreateFile(int mem, const char *file, uint64_t offset, uint64_t length, uint32_t flags) {
-    if (mem || !file || (!initialized && !(flags & BASS_STREAM_DECODE))) return 0;
+/* The file name may use Windows' backslashes, as the program builds some paths with them. */
+uint32_t BASS_StreamCreateFile(int mem, const char *file_name, uint64_t offset, uint64_t length, uint32_t flags) {
+    if (mem || !file_name || (!initialized && !(flags & BASS_STREAM_DECODE))) return 0;
+    char file[4096];
+    snprintf(file, sizeof file, "%s", file_name);
+    for (char *c = file; *c; c++) if (*c == '\\') *c = '/';
     int slot = 0;
     while (slot < MAX_STREAMS && streams[slot].used) slot++;
     if (slot == MAX_STREAMS) return 0;
 
     char *probe_argv[] = {"ffprobe", "-v", "error", "-select_streams", "a:0", "-show_entries",
                           "stream=sample_rate,channels:stream_tags:format_tags", "-of", "default=nw=1",
-                          (char *)file, NULL};
+                          file, NULL};
     int64_t len;
     char *probe = (char *)run_capture(probe_argv, &len);
     if (!probe) return 0;
@@ -188,7 +192,7 @@ uint32_t BASS_StreamCreateFile(int mem, const char *file, uint64_t offset, uint6
     free(probe);
 
     int is_float = (flags & BASS_SAMPLE_FLOAT) != 0;
-    char *decode_argv[] = {"ffmpeg", "-v", "error", "-nostdin", "-i", (char *)file, "-map", "0:a:0",
+    char *decode_argv[] = {"ffmpeg", "-v", "error", "-nostdin", "-i", file, "-map", "0:a:0",
                            "-f", is_float ? "f32le" : "s16le", "-c:a", is_float ? "pcm_f32le" : "pcm_s16le",
                            "pipe:1", NULL};
     s->data = s->freq && s->chans ? run_capture(decode_argv, &s->length) : NULL;
