@@ -86,7 +86,7 @@ Module TestSupport
     ''' Raises a control's own event handler as Windows Forms would, e.g. "OnKeyDown".
     ''' </summary>
     Sub Raise(ByVal Target As Control, ByVal Method As String, ByVal Args As EventArgs)
-        GetType(Control).GetMethod(Method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Target, {Args})
+        Target.GetType().GetMethod(Method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Target, {Args})
         Pump(20)
     End Sub
 
