@@ -33,7 +33,7 @@ Public Class frmStatusWrapper
     Public Sub UpdateScan(ByVal FileIndex As Integer)
         ProgressScan.Value = Math.Min(FileIndex, ProgressScan.Maximum)
         lblScan.Text = "File " & (FileIndex + 1) & " of " & ProgressScan.Maximum
-        If Visible Then Refresh()
+        If Visible Then lblScan.Refresh()
     End Sub
 
     Public Sub EndScan()
