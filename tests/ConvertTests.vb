@@ -2,10 +2,6 @@
 ''' Converting to .m4a through the main window, and the encoder's own rules.
 ''' </summary>
 Public Class ConvertTests
-    Private Shared Function FileNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
-        Return Main.TreeView1.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = Name)
-    End Function
-
     ''' <summary>
     ''' Checks a converted file with ffprobe and ffmpeg: AAC at 44100 Hz, channels, duration,
     ''' bitrate, a clean decode and a 1 kHz tone.

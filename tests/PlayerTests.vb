@@ -2,10 +2,6 @@
 ''' The player, opened from the main window as the user opens it.
 ''' </summary>
 Public Class PlayerTests
-    Private Shared Function FileNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
-        Return Main.TreeView1.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = Name)
-    End Function
-
     Private Shared Function Player() As frmPlayer
         Return Application.OpenForms.OfType(Of frmPlayer).SingleOrDefault()
     End Function
@@ -117,7 +113,7 @@ Public Class PlayerTests
             Click(Player().flatBtnSTOP)
 
             Dim Node As TreeNode = FileNode(Main, "b.flac")
-            Raise(Main.TreeView1, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, Node.Bounds.X + 2, Node.Bounds.Y + 2, 0))
+            RightClick(Main, Node)
             Main.mnuItemPlay.PerformClick()
             Pump(100)
             Assert.AreEqual("Player [b.flac]", Player().Text, "Play in the context menu")

@@ -2,10 +2,6 @@
 ''' Adding files, the tag panel, folder tags and the list, through the main window.
 ''' </summary>
 Public Class ReadingTests
-    Private Shared Function FileNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
-        Return Main.TreeView1.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = Name)
-    End Function
-
     Private Shared Function Tree(ByVal Main As frmMain) As String
         Return String.Join(" ", Main.TreeView1.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text & "(" & String.Join(",", n.Nodes.Cast(Of TreeNode).Select(Function(c) c.Text)) & ")"))
     End Function
@@ -69,23 +65,6 @@ Public Class ReadingTests
 End Class
 
 Public Class ListTests
-    Private Shared Function FolderNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
-        Return Main.TreeView1.Nodes.Cast(Of TreeNode).First(Function(n) n.Text = Name)
-    End Function
-
-    Private Shared Function FileNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
-        Return Main.TreeView1.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = Name)
-    End Function
-
-    ''' <summary>
-    ''' A right-click on a node, which picks it for the context menus.
-    ''' </summary>
-    Private Shared Sub RightClick(ByVal Main As frmMain, ByVal Node As TreeNode)
-        Node.EnsureVisible()
-        Pump(20)
-        Raise(Main.TreeView1, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, Node.Bounds.X + 2, Node.Bounds.Y + 2, 0))
-    End Sub
-
     ''' <summary>
     ''' Two folders: A (a1, a2, a3 with artists Band, Band, Other) and B (b1, b2).
     ''' </summary>

@@ -68,6 +68,23 @@ Module TestSupport
         Next
     End Sub
 
+    Function FileNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
+        Return Main.TreeView1.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = Name)
+    End Function
+
+    Function FolderNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
+        Return Main.TreeView1.Nodes.Cast(Of TreeNode).First(Function(n) n.Text = Name)
+    End Function
+
+    ''' <summary>
+    ''' A right-click on a node, which picks it for the context menus.
+    ''' </summary>
+    Sub RightClick(ByVal Main As frmMain, ByVal Node As TreeNode)
+        Node.EnsureVisible()
+        Pump(20)
+        Raise(Main.TreeView1, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, Node.Bounds.X + 2, Node.Bounds.Y + 2, 0))
+    End Sub
+
     ''' <summary>
     ''' Drops files and folders on the window as the desktop would.
     ''' </summary>
