@@ -37,7 +37,7 @@ Public Class PlayerTests
         Dim Main As frmMain = OpenWithTwoFiles()
         Try
             Main.btnPlaySelected.PerformClick()
-            Pump(1300)
+            Pump(1150)
             Assert.AreEqual("Player [a.wav]", Player().Text, "title")
             Assert.IsTrue(Math.Abs(Player().Left + Player().Width \ 2 - (Main.Left + Main.Width \ 2)) <= 1 AndAlso
                           Math.Abs(Player().Top + Player().Height \ 2 - (Main.Top + Main.Height \ 2)) <= 1, "centred on the main window")
