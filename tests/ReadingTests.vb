@@ -119,12 +119,12 @@ Public Class ListTests
             Raise(Main.TreeView1, "OnKeyDown", New KeyEventArgs(Keys.Delete))
             Main.TreeView1.SelectedNode = FolderNode(Main, "B")
             Raise(Main.TreeView1, "OnKeyDown", New KeyEventArgs(Keys.Delete))
-            Assert.AreEqual("a2.mp3,a3.mp3", String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile))), "after Delete")
+            Assert.AreEqual("a2.mp3,a3.mp3", ListedFiles(Main), "after Delete")
 
             Dim Node As TreeNode = FileNode(Main, "a2.mp3")
             RightClick(Main, Node)
             Main.mnuItemRemoveFromList.PerformClick()
-            Assert.AreEqual("a3.mp3", String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile))), "after Remove from list")
+            Assert.AreEqual("a3.mp3", ListedFiles(Main), "after Remove from list")
             Node = FolderNode(Main, "A")
             RightClick(Main, Node)
             Main.mnuRemovefromList.PerformClick()
@@ -152,7 +152,7 @@ Public Class ListTests
             Assert.AreEqual("2", CStr(FileNode(Main, "a2.mp3").ImageIndex), "reset status")
 
             Main.mnuClearEncodedFiles.PerformClick()
-            Assert.AreEqual("a2.mp3,a3.mp3,b1.flac,b2.flac", String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile))), "converted file cleared")
+            Assert.AreEqual("a2.mp3,a3.mp3,b1.flac,b2.flac", ListedFiles(Main), "converted file cleared")
 
             Main.FileList(0).Add("Encoded", Converted)
             Main.mnuResetEncodedStatus.PerformClick()
@@ -182,7 +182,7 @@ Public Class ListTests
                        End Sub
             Main.btnInputFile.PerformClick()
             Pump()
-            Assert.AreEqual("one.wav,two.ogg", String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile))), "added")
+            Assert.AreEqual("one.wav,two.ogg", ListedFiles(Main), "added")
         Finally
             OnDialog = Nothing
             CloseMain(Main)

@@ -72,6 +72,13 @@ Module TestSupport
         Return Main.TreeView1.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = Name)
     End Function
 
+    ''' <summary>
+    ''' The file names in the main window's list, in its order, e.g. "a.mp3,b.flac".
+    ''' </summary>
+    Function ListedFiles(ByVal Main As frmMain) As String
+        Return String.Join(",", Main.FileList.Select(Function(f) Path.GetFileName(f.InputFile)))
+    End Function
+
     Function FolderNode(ByVal Main As frmMain, ByVal Name As String) As TreeNode
         Return Main.TreeView1.Nodes.Cast(Of TreeNode).First(Function(n) n.Text = Name)
     End Function
@@ -160,7 +167,7 @@ Module TestSupport
         If Length < 0 Then Length = Data.Length
         Dim Pos As Integer = Start
         Do While Pos + 8 <= Start + Length
-            Dim Size As Integer = (CInt(Data(Pos)) << 24) Or (CInt(Data(Pos + 1)) << 16) Or (CInt(Data(Pos + 2)) << 8) Or Data(Pos + 3)
+            Dim Size As Integer = BigEndian(Data, Pos)
             Dim Name As String = Parent & Text.Encoding.GetEncoding(28591).GetString(Data, Pos + 4, 4)
             Result.Add(Name & "=" & Size & "@" & Pos)
             If Size < 8 Then Exit Do

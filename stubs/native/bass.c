@@ -143,13 +143,18 @@ int BASS_Init(int device, uint32_t freq, uint32_t flags, int win, int clsid) {
     return 1;
 }
 
-int BASS_StreamFree(int handle) {
-    Stream *s = get(handle);
-    if (!s) return 0;
+/* Frees what a stream holds and marks its slot free. */
+static void clear_stream(Stream *s) {
     free(s->file);
     free(s->data);
     for (int i = 0; i < s->tag_count; i++) { free(s->tag_keys[i]); free(s->tag_values[i]); }
     memset(s, 0, sizeof *s);
+}
+
+int BASS_StreamFree(int handle) {
+    Stream *s = get(handle);
+    if (!s) return 0;
+    clear_stream(s);
     return 1;
 }
 
@@ -197,9 +202,7 @@ uint32_t BASS_StreamCreateFile(int mem, const char *file_name, uint64_t offset, 
                            "pipe:1", NULL};
     s->data = s->freq && s->chans ? run_capture(decode_argv, &s->length) : NULL;
     if (!s->data || s->length == 0) {
-        for (int i = 0; i < s->tag_count; i++) { free(s->tag_keys[i]); free(s->tag_values[i]); }
-        free(s->data);
-        memset(s, 0, sizeof *s);
+        clear_stream(s);
         return 0;
     }
     s->used = 1;
