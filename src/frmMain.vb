@@ -362,6 +362,7 @@ Public Class frmMain
     ''' and files from the command line are added after it.
     ''' </summary>
     Private Sub frmMain_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        frmMain_Resize(Me, EventArgs.Empty)
         frmStatusWrapperOBJ = New frmStatusWrapper(Me)
         If Environment.GetCommandLineArgs.Count > 1 Then
             Dim Params() As String = Environment.GetCommandLineArgs
