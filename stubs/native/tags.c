@@ -4,12 +4,16 @@
  * %IFV2(x,a,b), which gives a when x is not empty, else b. Other text is copied as it is.
  * The answer lies in memory below 2 GiB, since the program reads its address as an Int32. */
 #define _GNU_SOURCE
+#include <stdint.h>
 #include <stdlib.h>
 #include <string.h>
 #include <sys/mman.h>
 
-#ifndef MAP_32BIT
+#ifdef MAP_32BIT
+#define LOW_ADDRESS NULL
+#else
 #define MAP_32BIT 0
+#define LOW_ADDRESS ((void *)0x40000000) /* only a hint: where MAP_32BIT is missing (Arm) */
 #endif
 #define ANSWER_SIZE (1 << 16)
 
@@ -79,7 +83,8 @@ static void expand(int handle, const char *fmt, size_t fmt_len, char *out, size_
 const char *TAGS_Read(int handle, const char *fmt) {
     if (!fmt) return NULL;
     if (!answer) {
-        answer = mmap(NULL, ANSWER_SIZE, PROT_READ | PROT_WRITE, MAP_PRIVATE | MAP_ANONYMOUS | MAP_32BIT, -1, 0);
+        answer = mmap(LOW_ADDRESS, ANSWER_SIZE, PROT_READ | PROT_WRITE, MAP_PRIVATE | MAP_ANONYMOUS | MAP_32BIT, -1, 0);
+        if (answer != MAP_FAILED && (uintptr_t)answer + ANSWER_SIZE > 0x80000000u) { munmap(answer, ANSWER_SIZE); answer = MAP_FAILED; }
         if (answer == MAP_FAILED) { answer = NULL; return NULL; }
     }
     if (!bass_stub_tag(handle, NULL)) return NULL;
