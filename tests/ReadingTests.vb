@@ -180,6 +180,7 @@ Public Class ListTests
                            CType(PrivateField(Main.dlgBrowseInput, "fileNameComboBox", GetType(FileDialog)), ComboBox).Text = """" & One & """ """ & Two & """"
                            CType(PrivateField(Main.dlgBrowseInput, "openSaveButton", GetType(FileDialog)), Button).PerformClick()
                        End Sub
+            Main.dlgBrowseInput.InitialDirectory = Folder
             Main.btnInputFile.PerformClick()
             Pump()
             Assert.AreEqual("one.wav,two.ogg", ListedFiles(Main), "added")
