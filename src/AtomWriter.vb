@@ -83,7 +83,7 @@ Public Class AtomWriter
         ''' </summary>
         Public Shared Function GetUInt32UTCTime() As UInt32
             Dim dt1904 As New Date(1904, 1, 1)
-            Dim tSpan As Int64 = Now.Ticks - dt1904.Ticks
+            Dim tSpan As Int64 = Date.UtcNow.Ticks - dt1904.Ticks
             tSpan = tSpan \ TimeSpan.TicksPerSecond
             Return tSpan
         End Function

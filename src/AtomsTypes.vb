@@ -24,7 +24,7 @@ Public Class AtomsTypes
         Public Overrides Sub ConvertData()
             ' MajorType 4 bytes, MajorBrandVersion 4 bytes, CompatibleBrands 4 byte each
             Dim StringBytes = MajorType.Length
-            ReDim Me.Data(StringBytes + 4 + 4 + Me.CompatibleBrands.Length - 1)
+            ReDim Me.Data(StringBytes + 4 + Me.CompatibleBrands.Length - 1)
             WriteStringToByteArray(Me.MajorType)
             WriteInt32ToByteArray(Me.MajorBrandVersion)
             WriteStringToByteArray(CompatibleBrands)
@@ -598,9 +598,9 @@ Public Class AtomsTypes
                 ' LastSamplesPerChunk stay zero until the caller sets them. Chunk numbering starts
                 ' at 1.
                 NumberOfEntries = AtomWriter.util.toUInt32(2)
-                FirstChunkStartIndex = AtomWriter.util.toUInt32(1)
-                FirstChunkID = AtomWriter.util.toUInt32(1)
-                LastChunkID = AtomWriter.util.toUInt32(1)
+                FirstChunkStartIndex = 1
+                FirstChunkID = 1
+                LastChunkID = 1
             End Sub
 
         End Structure
@@ -836,6 +836,7 @@ Public Class AtomsTypes
             ' ConvertData must have run and found at least one tag.
             If wValidData Then
                 wStream.Write(Me.Data, 0, Me.Data.Count)
+                Return True
             Else
                 Throw New System.Exception("udta: WriteToStream Error" & vbNewLine & "No data available")
             End If

@@ -378,7 +378,7 @@ SaveData:
     End Sub
 #End Region
 
-    Function util_GetAlignedLength32(ByVal ByteLength As Integer) As Integer
+    Function util_GetAlignedLength32(ByVal ByteLength As Long) As Long
         Return ByteLength And Not 3 'align to 4 bytes (32 bits)
     End Function
 

@@ -63,10 +63,10 @@ Public Class MP4Writer
                 If CurSize > MaxBlockSize Then MaxBlockSize = CurSize
             Next
 
-            ' Example: a largest block of 600 bytes at 44100 Hz with 2 channels gives 600 / 1024 =
-            ' 0.5859375, and 44100 * 8 * 2 * 0.5859375 = 413437.5, stored as 413438.
+            ' Example: a largest block of 600 bytes at 44100 Hz gives 600 / 1024 = 0.5859375, and
+            ' 44100 * 8 * 0.5859375 = 206718.75, stored as 206719. A block holds all channels.
             Dim AACBlockDurationSec As Double = MaxBlockSize / AACBlockPCMSamples
-            Dim Result As UInt32 = SampleRate * 8 * Channels * AACBlockDurationSec
+            Dim Result As UInt32 = SampleRate * 8 * AACBlockDurationSec
 
             Return Result
         End Get
@@ -313,5 +313,6 @@ Public Class MP4Writer
         AtomType_moov_trak_mdia_minf_stbl_stco.WriteToStream(fs)
 
         fs.Close()
+        Return True
     End Function
 End Class

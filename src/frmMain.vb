@@ -134,7 +134,12 @@ Public Class frmMain
             End Select
 
             objWriter.DurationInSamples = CInt(mp4EncoderObj.CurSamplePos)
-            objWriter.WriteToFile(OutputFile)
+            Try
+                objWriter.WriteToFile(OutputFile)
+            Catch ex As Exception
+                mp4EncoderObj_ExMsg = ex.Message
+                Return EncodeFileResult.Error
+            End Try
             Return EncodeFileResult.OK
         Else
             Return EncodeFileResult.Cancelled
@@ -952,7 +957,8 @@ Public Class frmMain
     ''' Builds the output path from the entry's file name and a folder, which is either the input's
     ''' folder or txtDestFolder. Example: input C:\In\song.flac with Output File song.m4a gives
     ''' C:\In\song.m4a. For a root folder, "D:\" &amp; "\" &amp; "a.m4a" gives "D:\\a.m4a", which is
-    ''' collapsed to "D:\a.m4a".
+    ''' collapsed to "D:\a.m4a". The first character is kept out of that, so a share's leading "\\"
+    ''' stays.
     ''' </summary>
     Private Function GetNodeData(ByVal wNode As TreeNode, ByRef InputFile As String, ByRef OutputFile As String) As Boolean
         If wNode IsNot Nothing AndAlso wNode.Tag <> "" Then
@@ -961,11 +967,11 @@ Public Class frmMain
             If chkDestFolder.Checked Then
                 OutputFile = System.IO.Path.GetFileName(CurProperty("Output File"))
                 Dim DirName As String = System.IO.Path.GetDirectoryName(InputFile)
-                OutputFile = Replace(DirName & "\" & OutputFile, "\\", "\")
+                OutputFile = Strings.Left(DirName, 1) & Replace(Mid(DirName, 2) & "\" & OutputFile, "\\", "\")
             Else
                 OutputFile = Path.GetFileName(CurProperty("Output File"))
                 Dim DirName As String = txtDestFolder.Text
-                OutputFile = Replace(DirName & "\" & OutputFile, "\\", "\")
+                OutputFile = Strings.Left(DirName, 1) & Replace(Mid(DirName, 2) & "\" & OutputFile, "\\", "\")
 
             End If
             Return True
@@ -1140,6 +1146,7 @@ EncodeLoopEnd:
     End Sub
 
     Private Sub mnuRemovefromList_Click(sender As Object, e As EventArgs) Handles mnuRemovefromList.Click
+        If Me.btnCancel.Visible Then Exit Sub
         Dim wNode As TreeNode
         wNode = mnuParentNode.Tag
         DeleteTreeParentNode(wNode)

@@ -81,9 +81,16 @@ Public Class ConvertTests
             File.Delete(Path.Combine(Output, "c.m4a"))
             Threading.Thread.Sleep(1100)
             Messages.Clear()
+            ' The folder's "Remove from list" is refused while converting.
+            OnTick = Sub()
+                         If Main.btnCancel.Visible AndAlso Main.TreeView1.Nodes.Count = 1 Then
+                             RightClick(Main, Main.TreeView1.Nodes(0))
+                             Main.mnuRemovefromList.PerformClick()
+                         End If
+                     End Sub
             Main.btnEncodeAll.PerformClick()
             Pump()
-            Assert.AreEqual("Done ! [Information]", String.Join(";", Messages), "second run")
+            Assert.AreEqual("Done ! [Information]|3", String.Join(";", Messages) & "|" & Main.FileList.Count, "second run")
             Assert.AreEqual(Written, File.GetLastWriteTimeUtc(Path.Combine(Output, "a.m4a")), "a.m4a not written again")
             Assert.IsTrue(File.Exists(Path.Combine(Output, "c.m4a")), "c.m4a written again")
         Finally
@@ -109,7 +116,7 @@ Public Class ConvertTests
         End Try
     End Sub
 
-    Public Shared Sub MissingFolderNoSelectionAndUnreadableInputEachGiveTheirMessage()
+    Public Shared Sub MissingFolderNoSelectionUnreadableInputAndUnwritableOutputEachGiveTheirMessage()
         Dim Folder As String = NewFolder()
         Dim Wav As String = MakeAudio(Path.Combine(Folder, "gone.wav"), 1)
         Dim Main As frmMain = OpenMain()
@@ -127,11 +134,18 @@ Public Class ConvertTests
             File.WriteAllText(Wav, "no longer audio")
             Main.btnEncodeSingleFile.PerformClick()
             Pump()
+            ' A folder holds the output's name.
+            Directory.CreateDirectory(Path.Combine(Folder, "other.m4a"))
+            Main.TreeView1.SelectedNode = FileNode(Main, "other.wav")
+            Main.btnEncodeSingleFile.PerformClick()
+            Pump()
+            Assert.IsTrue(Messages.Last().StartsWith("Error during encoding" & vbCrLf & "Access to the path") AndAlso Main.btnEncodeSingleFile.Enabled, "unwritable: " & Messages.Last())
+            Messages.RemoveAt(4)
             Assert.AreEqual("Please select a file [Warning];" &
                             "Destination folder does not exist: " & vbCrLf & Path.Combine(Folder, "nowhere") & " [Warning];" &
                             "Destination folder does not exist: " & vbCrLf & Path.Combine(Folder, "nowhere") & " [Warning];" &
                             "Error during encoding" & vbCrLf & "Error loading file: " & Wav & " [Error]", String.Join(";", Messages), "messages")
-            Assert.AreEqual(5, FileNode(Main, "gone.wav").ImageIndex, "error icon")
+            Assert.AreEqual("5 5", FileNode(Main, "gone.wav").ImageIndex & " " & FileNode(Main, "other.wav").ImageIndex, "error icons")
         Finally
             CloseMain(Main)
         End Try
