@@ -44,7 +44,7 @@ Public Class TagReaderClass
             End If
 
             ' ReadOnly fields can be assigned only here in the constructor.
-            Title = GetTag("%IFV2(%TITL,%TITL,-)")
+            Title = GetTag("%IFV2(%TITL,%TITL,)")
             Artist = GetTag("%IFV2(%ARTI,%ARTI,No artist)")
             If Trim(Artist) = "" Then Artist = "No artist"
 
@@ -67,7 +67,7 @@ Public Class TagReaderClass
             Copyright = GetTag("%COPY")
 
             ' Length is in seconds, derived from the stream length in bytes.
-            Dim ByteLength As Int32 = Bass.BASS_ChannelGetLength(wStream, 0)
+            Dim ByteLength As Int64 = Bass.BASS_ChannelGetLength(wStream, 0)
             Length = Bass.BASS_ChannelBytes2Seconds(wStream, ByteLength)
 
             Bass.BASS_StreamFree(wStream)

@@ -1194,7 +1194,7 @@ EncodeLoopEnd:
 
     ''' <summary>
     ''' For a folder node the first file is selected and the next pass plays it. The loop exits when
-    ''' a folder has fewer than two files.
+    ''' a folder has no files.
     ''' </summary>
     Private Sub btnPlaySelected_Click(sender As Object, e As EventArgs) Handles btnPlaySelected.Click
         Do While True
@@ -1204,7 +1204,7 @@ EncodeLoopEnd:
                 StartPlayer(wNode)
                 Exit Do
             Else
-                If wNode.Nodes.Count <= 1 Then Exit Do
+                If wNode.Nodes.Count = 0 Then Exit Do
                 TreeView1.SelectedNode = wNode.Nodes(0)
             End If
         Loop

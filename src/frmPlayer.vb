@@ -89,7 +89,7 @@ Public Class frmPlayer
         Dim Len As Long
         Dim sLen As Double
         Len = BASS_ChannelGetLength(wStream, 0)
-        sLen = BASS_ChannelBytes2Seconds(wStream, CInt(Len))
+        sLen = BASS_ChannelBytes2Seconds(wStream, Len)
         lblLength.Text = "Length: " & UTIL_GetTimeDisplay(sLen)
 
         ' The scroll bar counts whole seconds. Files of one second or less cannot be sought.
@@ -113,6 +113,8 @@ Public Class frmPlayer
     Sub UpdateRadiobuttons()
         RadioButton1.Enabled = (Not srcStream = 0)
         RadioButton2.Enabled = (Not mp4Stream = 0)
+        If srcStream = 0 Then RadioButton2.Checked = True
+        If mp4Stream = 0 Then RadioButton1.Checked = True
     End Sub
 
     '///MANAGE STREAMS
@@ -214,7 +216,7 @@ Public Class frmPlayer
         Dim CPos As Long
         Dim CPosSecs As Double
         CPos = BASS_ChannelGetPosition(wStream, 0)
-        CPosSecs = BASS_ChannelBytes2Seconds(wStream, CInt(CPos))
+        CPosSecs = BASS_ChannelBytes2Seconds(wStream, CPos)
         Return CPosSecs
     End Function
 

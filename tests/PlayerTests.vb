@@ -105,8 +105,9 @@ Public Class PlayerTests
             Main.btnPlaySelected.PerformClick()
             Pump(100)
             Assert.AreEqual("Player [a.wav]", Player().Text, "a folder plays its first file")
+            Player().RadioButton2.Checked = True
             Click(Player().flatBtnNEXT)
-            Assert.AreEqual("Player [b.flac]|False", Player().Text & "|" & Player().RadioButton2.Enabled, "next")
+            Assert.AreEqual("Player [b.flac]|False|True", Player().Text & "|" & Player().RadioButton2.Enabled & "|" & Player().RadioButton1.Checked, "next, not converted: its source")
             Assert.AreEqual("b.flac", Main.TreeView1.SelectedNode.Text, "selected in the list")
             Click(Player().flatBtnREWIND)
             Assert.AreEqual("Player [a.wav]", Player().Text, "previous")
@@ -118,6 +119,27 @@ Public Class PlayerTests
             Pump(100)
             Assert.AreEqual("Player [b.flac]", Player().Text, "Play in the context menu")
             Assert.AreEqual(Bass.BASS_ACTIVE_PLAYING, Bass.BASS_ChannelIsActive(CInt(PrivateField(Player(), "srcStream"))), "playing")
+
+            File.Delete(Main.FileList(0).InputFile)
+            Main.TreeView1.SelectedNode = FileNode(Main, "a.wav")
+            Main.btnPlaySelected.PerformClick()
+            Assert.AreEqual("Player [a.m4a]|True", Player().Text & "|" & Player().RadioButton2.Checked, "only the converted file left")
+        Finally
+            CloseMain(Main)
+        End Try
+    End Sub
+
+    Public Shared Sub AFileOfHoursIsAddedAndPlayed()
+        ' 205 minutes: more bytes of 16-bit stereo than an Integer counts.
+        Dim Hours As String = Path.Combine(NewFolder(), "hours.flac")
+        Run("ffmpeg", "-v error -f lavfi -i anullsrc=r=44100:cl=stereo -t 12300 -compression_level 0 """ & Hours & """")
+        Dim Main As frmMain = OpenMain()
+        Try
+            DropOn(Main, Hours)
+            Main.TreeView1.SelectedNode = FileNode(Main, "hours.flac")
+            Main.btnPlaySelected.PerformClick()
+            Pump(1150)
+            Assert.AreEqual("Length: 205:00|00:01", Player().lblLength.Text & "|" & Player().TimeDisplay.Text, "length and time")
         Finally
             CloseMain(Main)
         End Try

@@ -29,10 +29,10 @@ Public Class ReadingTests
                 Assert.AreEqual("Title " & Ext & "|Band|Album|Rock|2016|Note|song." & Ext & "|song.m4a", Panel, Ext & " panel")
                 Assert.IsTrue(Main.txtTrack.Text.StartsWith("3"), Ext & " track: " & Main.txtTrack.Text)
             Next
-            ' A file with no tags: the title is the tag format's "-" and the artist "No artist".
+            ' A file with no tags: the title is the file's name and the artist empty.
             Main.TreeView1.SelectedNode = FileNode(Main, "live.mp3")
             Pump(20)
-            Assert.AreEqual("-|No artist", Main.txtTitle.Text & "|" & Main.txtArtist.Text, "untagged file")
+            Assert.AreEqual("live|", Main.txtTitle.Text & "|" & Main.txtArtist.Text, "untagged file")
         Finally
             CloseMain(Main)
         End Try
