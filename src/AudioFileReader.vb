@@ -28,10 +28,12 @@ Public Class AudioFileReader
         fileObj = New FileInput
         fileObj.FilePath = filepath
         If fileObj.Init(0, 8192, wSampleRate, False) = False Then
+            fileObj.Free(False)
             Throw New Exception(fileObj.ErrorString)
         End If
 
         If fileObj.TotalChannels > 2 Then
+            fileObj.Free(False)
             Throw New Exception("Only mono and stereo audio files supported")
         End If
 

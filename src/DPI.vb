@@ -108,6 +108,7 @@ Public Class DPI
         If hDCDesktop Then
             dpiX = GetDeviceCaps(hDCDesktop, LOGPIXELSX)
             dpiY = GetDeviceCaps(hDCDesktop, LOGPIXELSY)
+            ReleaseDC(0, hDCDesktop)
         End If
     End Function
 

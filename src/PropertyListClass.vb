@@ -167,10 +167,11 @@ Public Class PropertyClass
 
         Dim ListClass As Object = Me
 
+        Dim writer As XmlWriter = Nothing
         Try
             Dim settings As New XmlWriterSettings()
             settings.Indent = True
-            Dim writer As XmlWriter = XmlWriter.Create(FilePath, settings)
+            writer = XmlWriter.Create(FilePath, settings)
 
             Dim serializer As System.Xml.Serialization.XmlSerializer = New XmlSerializer(ListClass.GetType)
             serializer.Serialize(writer, ListClass)
@@ -181,6 +182,10 @@ Public Class PropertyClass
             Return True
         Catch ex As Exception
             PropertiesArray = Nothing
+            Try
+                If writer IsNot Nothing Then writer.Close()
+            Catch ex2 As Exception
+            End Try
 
             Return False
         End Try
@@ -205,8 +210,9 @@ Public Class PropertyClass
         Dim wArray As New PropertyListClass
 
         If File.Exists(FilePath) Then
+            Dim reader As XmlReader = Nothing
             Try
-                Dim reader As XmlReader = XmlReader.Create(FilePath)
+                reader = XmlReader.Create(FilePath)
                 Dim serializer As XmlSerializer = New XmlSerializer(wArray.GetType)
                 wArray = CType(serializer.Deserialize(reader), PropertyListClass)
                 reader.Close()
@@ -215,6 +221,7 @@ Public Class PropertyClass
 
                 Return wArray
             Catch ex As Exception
+                If reader IsNot Nothing Then reader.Close()
                 Return Nothing
             End Try
         Else

@@ -246,7 +246,7 @@ Public Class WaveFileReader
     Private Function LoadFile(ByVal filepath As String) As Boolean
 
         Try
-            ' The stream is read-only and stays open until Dispose.
+            ' The stream is read-only and stays open until Dispose, or until the header is refused.
             wStream = New IO.FileStream(filepath, IO.FileMode.Open, IO.FileAccess.Read)
         Catch ex As Exception
             Throw ex
@@ -284,6 +284,7 @@ Public Class WaveFileReader
            (Me.fileHeader.lDataTag <> Check_lDataTag) Then
             ' Any file whose tags are not at these exact offsets is rejected, including files with
             ' extra chunks before "data".
+            wStream.Close()
             Throw New Exception("Invalid Wave file format")
         End If
 
@@ -291,6 +292,7 @@ Public Class WaveFileReader
         If (Me.fileHeader.nChannels <> 2) OrElse _
            (Me.fileHeader.wBitsPerSample <> 16) OrElse _
            (Me.fileHeader.nSamplesPerSec <> 44100) Then
+            wStream.Close()
             Throw New Exception("Invalid audio format, should be: Stereo 44100 KHz 16 bits")
         End If
 

@@ -13,6 +13,11 @@ Partial Class ctrlFlatButton
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing Then
+                BorderPen.Dispose() : BorderPenShadow.Dispose() : HLBorderPen.Dispose() : HighlightFXBrush.Dispose()
+                If backBrush IsNot Nothing Then backBrush.Dispose()
+                If borderPath IsNot Nothing Then borderPath.Dispose() : borderShadowPath.Dispose()
+            End If
         Finally
             MyBase.Dispose(disposing)
         End Try

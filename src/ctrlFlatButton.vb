@@ -120,6 +120,7 @@ Public Class ctrlFlatButton
         End Get
         Set(ByVal value As Color)
             pvBackColor1 = value
+            If backBrush IsNot Nothing Then backBrush.Dispose()
             backBrush = Nothing
             Invalidate()
         End Set
@@ -131,6 +132,7 @@ Public Class ctrlFlatButton
         End Get
         Set(ByVal value As Color)
             pvBackColor2 = value
+            If backBrush IsNot Nothing Then backBrush.Dispose()
             backBrush = Nothing
             Invalidate()
         End Set
@@ -256,6 +258,8 @@ Public Class ctrlFlatButton
     End Sub
 
     Private Sub ctrlFlatButton_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+        If borderPath IsNot Nothing Then borderPath.Dispose() : borderShadowPath.Dispose()
+        If backBrush IsNot Nothing Then backBrush.Dispose()
         borderPath = Nothing
         backBrush = Nothing
 

@@ -104,6 +104,8 @@ Public Class AudioTests
                 Throw New Exception("no exception for " & Refused(0))
             Catch ex As Exception When ex.Message = Refused(1)
             End Try
+            ' Not left open: no other opening is refused.
+            File.Open(Refused(0), FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
         Next
     End Sub
 

@@ -1,5 +1,5 @@
 /* STAND-IN for the few Windows system calls the program makes, which this machine lacks:
- * user32 GetDC, gdi32 GetDeviceCaps and kernel32 MulDiv (the DPI class), and ole32
+ * user32 GetDC and ReleaseDC, gdi32 GetDeviceCaps and kernel32 MulDiv (the DPI class), and ole32
  * CoCreateInstance (the probe for Media Foundation's AAC encoder).
  * GetDeviceCaps answers the X screen's dots per inch (96 without a display); CoCreateInstance
  * makes a bare COM object (IUnknown only) for the AAC encoder's CLSID and no other. */
@@ -22,6 +22,10 @@ static const GUID IID_IUnknown = {0x00000000, 0x0000, 0x0000, {0xC0, 0x00, 0x00,
 
 int GetDC(int hwnd) {
     return 1; /* the whole screen */
+}
+
+int ReleaseDC(int hwnd, int hdc) {
+    return 1; /* the screen's context holds nothing to free */
 }
 
 /* Dots per inch from the X display's size in pixels and millimetres. */
