@@ -41,8 +41,7 @@ Public MustInherit Class DataFlow_ParentClass
 
     Public ReadOnly Property isInputChannel As Boolean
         Get
-            Dim i As Integer = DataInfo.Mode
-            Return i < 10
+            Return DataInfo.Mode < DataInfo_Struct.Channel_Mode_ENUM.SoftwareChannel
         End Get
     End Property
 #End Region

@@ -37,7 +37,7 @@ Public Class TagReaderClass
         If Not File.Exists(FilePath) Then Throw New Exception("File does not exist")
 
         SyncLock ThreadLock
-            wStream = Bass.BASS_StreamCreateFileEX(0, FilePath, 0, 0, &H200000)
+            wStream = Bass.BASS_StreamCreateFileEX(0, FilePath, 0, 0, Bass.BASS_STREAM_DECODE)
 
             If wStream = 0 Then
                 Throw New Exception("Invalid format")
@@ -67,7 +67,7 @@ Public Class TagReaderClass
             Copyright = GetTag("%COPY")
 
             ' Length is in seconds, derived from the stream length in bytes.
-            Dim ByteLength As Int64 = Bass.BASS_ChannelGetLength(wStream, 0)
+            Dim ByteLength As Int64 = Bass.BASS_ChannelGetLength(wStream, Bass.BASS_POS_BYTES)
             Length = Bass.BASS_ChannelBytes2Seconds(wStream, ByteLength)
 
             Bass.BASS_StreamFree(wStream)

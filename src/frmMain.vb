@@ -1370,7 +1370,7 @@ EncodeLoopEnd:
     Private Sub btnInputFile_Click(sender As Object, e As EventArgs) Handles btnInputFile.Click
 
         ' The filter is set on first use with the same patterns as AudioFilesExtension.
-        If dlgBrowseInput.Filter.Count = 0 Then dlgBrowseInput.Filter = "Audio files" & "|" & "*.mp3;*.wma;*.wav;*.ogg;*.flac;*.m4a;*.aiff;*.aif"
+        If dlgBrowseInput.Filter.Count = 0 Then dlgBrowseInput.Filter = "Audio files" & "|" & AudioFilesExtension
         If dlgBrowseInput.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
             Dim wfiles As New List(Of String)
             For Each fls As String In dlgBrowseInput.FileNames

@@ -88,7 +88,7 @@ Public Class frmPlayer
 
         Dim Len As Long
         Dim sLen As Double
-        Len = BASS_ChannelGetLength(wStream, 0)
+        Len = BASS_ChannelGetLength(wStream, BASS_POS_BYTES)
         sLen = BASS_ChannelBytes2Seconds(wStream, Len)
         lblLength.Text = "Length: " & UTIL_GetTimeDisplay(sLen)
 
@@ -215,7 +215,7 @@ Public Class frmPlayer
     Private Function GetCurPos() As Double
         Dim CPos As Long
         Dim CPosSecs As Double
-        CPos = BASS_ChannelGetPosition(wStream, 0)
+        CPos = BASS_ChannelGetPosition(wStream, BASS_POS_BYTES)
         CPosSecs = BASS_ChannelBytes2Seconds(wStream, CPos)
         Return CPosSecs
     End Function
@@ -307,13 +307,13 @@ Public Class frmPlayer
         If Not srcStream = 0 Then
             Dim tPos As Long
             tPos = BASS_ChannelSeconds2Bytes(srcStream, HScrollBar1.Value)
-            Call BASS_ChannelSetPosition(srcStream, tPos, 0)
+            Call BASS_ChannelSetPosition(srcStream, tPos, BASS_POS_BYTES)
         End If
 
         If Not mp4Stream = 0 Then
             Dim tPos As Long
             tPos = BASS_ChannelSeconds2Bytes(mp4Stream, HScrollBar1.Value)
-            Call BASS_ChannelSetPosition(mp4Stream, tPos, 0)
+            Call BASS_ChannelSetPosition(mp4Stream, tPos, BASS_POS_BYTES)
         End If
 
     End Sub
