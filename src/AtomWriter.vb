@@ -43,7 +43,6 @@ Public Class AtomWriter
         ''' </summary>
         Protected Sub WriteInt32ToByteArray(wInt As Integer)
             Dim wBase As Integer = Data_WritePos
-            Dim lVal As Long = wInt
             Data(wBase + 3) = wInt And &HFF
             Data(wBase + 2) = (wInt >> 8) And &HFF
             Data(wBase + 1) = (wInt >> 16) And &HFF
@@ -107,10 +106,10 @@ Public Class AtomWriter
         ''' Reverses the byte order: &amp;H11223344 becomes &amp;H44332211.
         ''' </summary>
         Public Shared Function toUInt32(wVal As UInt32) As UInt32
-            Dim bits1 As UInt32 = CUInt((wVal And CUInt(&HFF)))
-            Dim bits2 As UInt32 = CUInt((wVal >> 8 And CUInt(&HFF)))
-            Dim bits3 As UInt32 = CUInt((wVal >> 16 And CUInt(&HFF)))
-            Dim bits4 As UInt32 = CUInt((wVal >> 24 And CUInt(&HFF)))
+            Dim bits1 As UInt32 = wVal And CUInt(&HFF)
+            Dim bits2 As UInt32 = wVal >> 8 And CUInt(&HFF)
+            Dim bits3 As UInt32 = wVal >> 16 And CUInt(&HFF)
+            Dim bits4 As UInt32 = wVal >> 24 And CUInt(&HFF)
             Dim ConvertVal As System.UInt64 = CULng(((bits1 << 24) + (bits2 << 16) + (bits3 << 8) + (bits4 << 0)))
             Return Convert.ToUInt32(ConvertVal)
         End Function
@@ -118,8 +117,8 @@ Public Class AtomWriter
         ''' Swaps the two bytes: &amp;H1122 becomes &amp;H2211.
         ''' </summary>
         Public Shared Function toUInt16(wVal As UInt16) As UInt16
-            Dim bits1 As UInt32 = CUInt(wVal And CUInt(&HFF))
-            Dim bits2 As UInt32 = CUShort((wVal >> 8 And CUInt(&HFF)))
+            Dim bits1 As UInt32 = wVal And CUInt(&HFF)
+            Dim bits2 As UInt32 = wVal >> 8 And CUInt(&HFF)
             Dim ConvertVal As System.UInt64 = CULng(((bits1 << 8) + (bits2 << 0)))
             Return Convert.ToUInt16(ConvertVal)
         End Function

@@ -329,7 +329,6 @@ SaveData:
 
         If wHandle = Constants.FALSE Then Exit Sub
         Dim byteLen As Long = util_GetAlignedLength32(SampleN * SampleSize * TotalChannels)
-        Dim ActualPosition As Long = Bass.BassModule.BASS_ChannelGetPosition(wHandle, Constants.BASS_POS_BYTES)
 
         Bass.BassModule.BASS_ChannelSetPosition(wHandle, byteLen, Constants.BASS_POS_BYTES)
         LastRequestedSample = -1

@@ -165,16 +165,14 @@ Public Class PropertyClass
     Public Function SaveToFile(ByVal FilePath As String) As Boolean
         PropertiesArray = Properties.ToArray()
 
-        Dim ListClass As Object = Me
-
         Dim writer As XmlWriter = Nothing
         Try
             Dim settings As New XmlWriterSettings()
             settings.Indent = True
             writer = XmlWriter.Create(FilePath, settings)
 
-            Dim serializer As System.Xml.Serialization.XmlSerializer = New XmlSerializer(ListClass.GetType)
-            serializer.Serialize(writer, ListClass)
+            Dim serializer As System.Xml.Serialization.XmlSerializer = New XmlSerializer(Me.GetType)
+            serializer.Serialize(writer, Me)
             writer.Close()
 
             PropertiesArray = Nothing

@@ -53,9 +53,6 @@ Public Class TagReaderClass
             If Title = "" Then
                 Title = Path.GetFileNameWithoutExtension(wFilePath)
                 Artist = ""
-            Else
-                Title = Title
-                Artist = Artist
             End If
 
             Album = GetTag("%ALBM")
@@ -81,10 +78,7 @@ Public Class TagReaderClass
         Dim wTagID As Int32 = TAGS_Read(wStream, Tag)
 
         If Not wTagID = 0 Then
-            Dim PStr As New IntPtr(wTagID)
-            Dim Result As String = Marshal.PtrToStringAnsi(wTagID)
-
-            Return Result
+            Return Marshal.PtrToStringAnsi(wTagID)
         Else
             Return ""
         End If

@@ -1153,7 +1153,6 @@ EncodeLoopEnd:
     End Sub
 
     Private Sub DeleteTreeParentNode(ByVal parentNode As TreeNode)
-        Dim FolderName1 As String = parentNode.ToolTipText
         For Each wNode As TreeNode In parentNode.Nodes
             Dim wFileIdx As Integer = GetFileListItemI(wNode.Tag)
             If wFileIdx <> -1 Then

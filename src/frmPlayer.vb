@@ -156,7 +156,7 @@ Public Class frmPlayer
 
         ' Example: 125.4 s gives Mins 125 \ 60 = 2 and tmpSecs (125.4 / 60 - 2) * 60 = 5.4, shown
         ' as 5, so "02:05".
-        Mins = CInt(Int(CLng(Secs) \ 60))
+        Mins = CInt(CLng(Secs) \ 60)
         tmpSecs = CInt((Secs / 60 - Mins) * 60)
 
         UTIL_GetTimeDisplay = Format(Mins, "00") & ":" & Format(tmpSecs, "00")
