@@ -217,12 +217,12 @@ Public Class FileInput
 
         ReadBytes = 0
         If RequestDataCalled = True And (SampleRateFactor <> 1) Then
-            Dim DiffBytes As Integer = SampleNumber - (LastRequestedSample + LastRequestedTotalSamples)
-            If DiffBytes < 0 Then
-                DiffBytes = Math.Abs(DiffBytes)
-                If DiffBytes <= LastRequestedTotalSamples Then
-                    Dim samplesTEMP As Integer = (LastRequestedTotalSamples - DiffBytes) * TotalChannels
-                    Dim length As Integer = (DiffBytes * TotalChannels) - 1
+            Dim DiffSamples As Integer = SampleNumber - (LastRequestedSample + LastRequestedTotalSamples)
+            If DiffSamples < 0 Then
+                DiffSamples = Math.Abs(DiffSamples)
+                If DiffSamples <= LastRequestedTotalSamples Then
+                    Dim samplesTEMP As Integer = (LastRequestedTotalSamples - DiffSamples) * TotalChannels
+                    Dim length As Integer = (DiffSamples * TotalChannels) - 1
                     For i = 0 To length
                         wBuffer(i) = tempB(samplesTEMP + i)
                     Next
@@ -230,8 +230,8 @@ Public Class FileInput
                     'Calculate Position
                     Dim GC_PinInMemory As GCHandle = GCHandle.Alloc(wBuffer, GCHandleType.Pinned)
                     Dim BufferPtr As IntPtr = GC_PinInMemory.AddrOfPinnedObject()
-                    Dim GetDataPTR As IntPtr = New IntPtr(BufferPtr.ToInt64 + ((DiffBytes * SampleSize * TotalChannels)))
-                    byteLen = byteLen - ((DiffBytes * SampleSize * TotalChannels))
+                    Dim GetDataPTR As IntPtr = New IntPtr(BufferPtr.ToInt64 + ((DiffSamples * SampleSize * TotalChannels)))
+                    byteLen = byteLen - ((DiffSamples * SampleSize * TotalChannels))
 
                     'Get Data
                     ReadBytes = Bass.BassModule.BASS_ChannelGetData(wHandle, GetDataPTR, byteLen)

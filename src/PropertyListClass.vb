@@ -205,19 +205,19 @@ Public Class PropertyClass
     ''' check.
     ''' </summary>
     Public Shared Function LoadFromFile(ByVal FilePath As String) As PropertyListClass
-        Dim wArray As New PropertyListClass
+        Dim wList As New PropertyListClass
 
         If File.Exists(FilePath) Then
             Dim reader As XmlReader = Nothing
             Try
                 reader = XmlReader.Create(FilePath)
-                Dim serializer As XmlSerializer = New XmlSerializer(wArray.GetType)
-                wArray = CType(serializer.Deserialize(reader), PropertyListClass)
+                Dim serializer As XmlSerializer = New XmlSerializer(wList.GetType)
+                wList = CType(serializer.Deserialize(reader), PropertyListClass)
                 reader.Close()
 
-                wArray.Load_ConvertList()
+                wList.Load_ConvertList()
 
-                Return wArray
+                Return wList
             Catch ex As Exception
                 If reader IsNot Nothing Then reader.Close()
                 Return Nothing

@@ -75,10 +75,10 @@ Public Class TagReaderClass
     ''' Returns "" when TAGS_Read gives 0; otherwise reads the ANSI text at the returned address.
     ''' </summary>
     Private Function GetTag(ByVal Tag As String) As String
-        Dim wTagID As Int32 = TAGS_Read(wStream, Tag)
+        Dim wTagPtr As Int32 = TAGS_Read(wStream, Tag)
 
-        If Not wTagID = 0 Then
-            Return Marshal.PtrToStringAnsi(wTagID)
+        If Not wTagPtr = 0 Then
+            Return Marshal.PtrToStringAnsi(wTagPtr)
         Else
             Return ""
         End If

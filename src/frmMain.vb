@@ -256,11 +256,11 @@ Public Class frmMain
         If wbitrate <> "" Then
             Dim words() As String
             words = Split(wbitrate, " ")
-            Dim wBitrateInt32 As String = words(0)
+            Dim wBitrateKbps As String = words(0)
             With Me.ComboBitrate
                 Dim P1 As Integer
                 For P1 = 0 To .Items.Count - 1
-                    If .Items(P1).ToString.Contains(wBitrateInt32) Then
+                    If .Items(P1).ToString.Contains(wBitrateKbps) Then
                         .SelectedIndex = P1
                         Exit For
                     End If
@@ -590,19 +590,19 @@ Public Class frmMain
             If Not pvFileListContains(F1) Then
                 Dim wFileProperties As AudioFileProperties = Nothing
                 Try
-                    Dim interfObj As New TagReaderClass(F1)
+                    Dim objTagReader As New TagReaderClass(F1)
                     Dim Filename As String = System.IO.Path.GetFileNameWithoutExtension(F1) & ".m4a"
                     wFileProperties = New AudioFileProperties
                     With wFileProperties
                         .InputFile = F1
                         .Add("Output File", Filename)
-                        .Add("Title", interfObj.Title)
-                        .Add("Artist", interfObj.Artist)
-                        .Add("Album", interfObj.Album)
-                        .Add("Track", interfObj.TrackNumber)
-                        .Add("Year", interfObj.Year)
-                        .Add("Genre", interfObj.Genre)
-                        .Add("Comment", interfObj.Comment)
+                        .Add("Title", objTagReader.Title)
+                        .Add("Artist", objTagReader.Artist)
+                        .Add("Album", objTagReader.Album)
+                        .Add("Track", objTagReader.TrackNumber)
+                        .Add("Year", objTagReader.Year)
+                        .Add("Genre", objTagReader.Genre)
+                        .Add("Comment", objTagReader.Comment)
                     End With
                     Me.FileList.Add(wFileProperties)
                 Catch ex As Exception
